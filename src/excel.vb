@@ -771,7 +771,7 @@ Public Class excel
                                     ' with Convert.ToInt32.
                                     For i As Decimal = 0 To jisi_true - 1
                                         Dim time_tmp As Decimal = unit_time * i
-                                        result(System.Convert.ToInt32(i), 0) = Int(time_tmp / 3600).ToString + ":"c + Int(Int(time_tmp) Mod 3600 / 60).ToString + ":"c + (time_tmp Mod 60).ToString
+                                        result(System.Convert.ToInt32(i), 0) = Int(time_tmp / 3600).ToString + ":"c + Int((Int(time_tmp) Mod 3600) / 60).ToString + ":"c + (time_tmp Mod 60).ToString
                                         If (test = "水圧" OrElse test = "圧力" OrElse test = "空圧") Then
                                             Dim data_tmp = data(System.Convert.ToInt32(i))
                                             result(System.Convert.ToInt32(i), 1) = data_tmp
@@ -796,7 +796,7 @@ Public Class excel
                                     Next
                                     ' The last row is the end point. It shows 終圧 or 水位変化 instead
                                     ' of a sample, and that value counts in the sum.
-                                    result(System.Convert.ToInt32(jisi_true), 0) = Int(unit_time * jisi_true / 3600).ToString + ":"c + Int(Int(unit_time * jisi_true) Mod 3600 / 60).ToString + ":"c + ((unit_time * jisi_true) Mod 60).ToString
+                                    result(System.Convert.ToInt32(jisi_true), 0) = Int(unit_time * jisi_true / 3600).ToString + ":"c + Int((Int(unit_time * jisi_true) Mod 3600) / 60).ToString + ":"c + ((unit_time * jisi_true) Mod 60).ToString
                                     If (test = "水圧" OrElse test = "圧力" OrElse test = "空圧") Then
                                         result(System.Convert.ToInt32(jisi_true), 1) = dsrow.終圧
                                         sum += dsrow.終圧
@@ -1114,7 +1114,7 @@ Public Class excel
                                         ' values.
                                         For i As Integer = 1 To num
                                             Dim time_tmp As Decimal = unit_time * i
-                                            result(i, 0) = Int(time_tmp / 3600).ToString + ":"c + Int(Int(time_tmp) Mod 3600 / 60).ToString + ":"c + (time_tmp Mod 60).ToString
+                                            result(i, 0) = Int(time_tmp / 3600).ToString + ":"c + Int((Int(time_tmp) Mod 3600) / 60).ToString + ":"c + (time_tmp Mod 60).ToString
                                             If (test = "水圧" OrElse test = "圧力" OrElse test = "空圧") Then
                                                 Dim data_tmp = data(i - 1)
                                                 result(i, 1) = data_tmp
@@ -1307,7 +1307,7 @@ Public Class excel
 
                                         For i As Integer = 1 To num
                                             Dim time_tmp As Decimal = unit_time * i
-                                            result(i, 0) = Int(time_tmp / 3600).ToString + ":"c + Int(Int(time_tmp) Mod 3600 / 60).ToString + ":"c + (time_tmp Mod 60).ToString
+                                            result(i, 0) = Int(time_tmp / 3600).ToString + ":"c + Int((Int(time_tmp) Mod 3600) / 60).ToString + ":"c + (time_tmp Mod 60).ToString
                                             If (test = "水圧" OrElse test = "圧力" OrElse test = "空圧") Then
                                                 Dim data_tmp = data(i - 1)
                                                 result(i, 1) = data_tmp
@@ -1332,7 +1332,7 @@ Public Class excel
                                         Next
                                         ' The last row is rewritten with the end time and the
                                         ' final value, and that value is added to the sum.
-                                        result(num, 0) = Int(unit_time * num / 3600).ToString + ":"c + Int(Int(unit_time * num) Mod 3600 / 60).ToString + ":"c + ((unit_time * num) Mod 60).ToString
+                                        result(num, 0) = Int(unit_time * num / 3600).ToString + ":"c + Int((Int(unit_time * num) Mod 3600) / 60).ToString + ":"c + ((unit_time * num) Mod 60).ToString
                                         If (test = "水圧" OrElse test = "圧力" OrElse test = "空圧") Then
                                             result(num, 1) = dsrow.終圧
                                             sum += dsrow.終圧
