@@ -180,14 +180,16 @@ Public Class excel
                                         ' Takes column 2 from the first data row on this page,
                                         ' report(1 + startrange).
                                         rng2.Value = report(1 + startrange)(2)
+                                        ' M takes column 2 from the last data row on this page,
+                                        ' report(1 + finishrange).
                                         rng2 = wsTable.Range("M" + (6 + startrange_c).ToString)
-                                        rng2.Value = report(finishrange)(2)
+                                        rng2.Value = report(1 + finishrange)(2)
                                         Dim oc2 As New ObservableCollection(Of String)
 
                                         ' The loop exits once startrange + j reaches the data-row
                                         ' count, so on the last page no index past report.Count -
                                         ' 1 is read.
-                                        For j As Integer = 0 To 30
+                                        For j As Integer = 0 To 29
                                             If report.Count() - 1 <= startrange + j Then
                                                 Exit For
                                             End If
@@ -399,7 +401,7 @@ Public Class excel
 
                                         Dim oc2 As New ObservableCollection(Of String)
 
-                                        For j As Integer = 0 To 30
+                                        For j As Integer = 0 To 29
                                             If report_atsu.Count() - 1 <= startrange + j Then
                                                 Exit For
                                             End If
@@ -492,7 +494,7 @@ Public Class excel
 
                                         Dim oc2 As New ObservableCollection(Of String)
 
-                                        For j As Integer = 0 To 30
+                                        For j As Integer = 0 To 29
                                             If report_man.Count() - 1 <= startrange + j Then
                                                 Exit For
                                             End If
