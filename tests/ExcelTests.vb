@@ -101,7 +101,7 @@ Public Class ExcelTests
     Public Sub KaisekiVersion2UsesFixedSlots()
         Dim data(59) As Decimal
         Array.Copy({0.75D, 0.748D, 0.751D, 0.746D, 0.749D}, data, 5)
-        Dim shown As String = KaisekiShown(New TestRow With {.データバージョン = 2, .温度表示 = False, .データ = data, .終圧 = 0.745D}, 1D, 0D)
+        Dim shown As String = KaisekiShown(New TestRow With {.データバージョン = 2, .データ = data, .終圧 = 0.745D}, 1D, 0D)
         For Each line As String In {"A3 = 0.000115740740740741", "B5 = 0.746", "B6 = 0.745", "D4 = 圧力", "A2:A6 NumberFormatLocal = [m]""分""ss""秒""", "B2:B6 NumberFormat = 0.00",
                                     "Textbox 1 Position = 1, 500, 310, 10, 10", "最大： 0.751 MPa\r\n最小： 0.746 MPa\r\n平均： 0.75 MPa"}
             Assert.Contains(line, shown)
