@@ -293,8 +293,12 @@ Namespace Microsoft.Office.Interop.Excel
             Return If(letters = "", whole, CellReference.ConvertColStringToIndex(letters))
         End Function
 
+        Friend Function Row(index As Integer) As IRow
+            Return If(Npoi.GetRow(index), Npoi.CreateRow(index))
+        End Function
+
         Friend Function Cell(row As Integer, column As Integer) As ICell
-            Dim r As IRow = If(Npoi.GetRow(row), Npoi.CreateRow(row))
+            Dim r As IRow = Me.Row(row)
             Return If(r.GetCell(column), r.CreateCell(column))
         End Function
 
@@ -438,8 +442,7 @@ Namespace Microsoft.Office.Interop.Excel
             For r As Integer = 0 To count - 1
                 Dim from As IRow = source.Sheet.Npoi.GetRow(sourceTop + r)
                 If from Is Nothing Then Continue For
-                Dim target As IRow = If(Sheet.Npoi.GetRow(Top + r), Sheet.Npoi.CreateRow(Top + r))
-                target.Height = from.Height
+                Sheet.Row(Top + r).Height = from.Height
                 For Each cell As ICell In from.Cells.ToList()
                     Dim copy As ICell = Sheet.Cell(Top + r, cell.ColumnIndex)
                     copy.CellStyle = cell.CellStyle
