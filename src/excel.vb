@@ -35,7 +35,7 @@ Public Class excel
         'Excel操作スタート 
         xlApp = CreateObject("Excel.Application") 'オブジェクトの作成
 
-        ' Kept hidden while the sheets are filled. It is shown only after the save.
+        ' Kept hidden while the sheets are filled. It is shown after the save, or on a failure.
         xlApp.Visible = False '非表示にする
 
         ' Each COM object is released in its own Finally, in reverse order of acquisition. Excel
@@ -233,6 +233,10 @@ Public Class excel
             Finally
                 Marshal.ReleaseComObject(xlBooks)
             End Try
+        Catch
+            ' A failure shows Excel as the end of the job does, so no hidden instance is left.
+            xlApp.Visible = True
+            Throw
         Finally
             Marshal.ReleaseComObject(xlApp)
         End Try
@@ -534,6 +538,10 @@ Public Class excel
             Finally
                 Marshal.ReleaseComObject(xlBooks)
             End Try
+        Catch
+            ' A failure shows Excel as the end of the job does, so no hidden instance is left.
+            xlApp.Visible = True
+            Throw
         Finally
             Marshal.ReleaseComObject(xlApp)
         End Try
@@ -1235,14 +1243,16 @@ Public Class excel
 
                                                             Dim shp As Object
 
+                                                            ' The box is placed by the value axis, range_min to
+                                                            ' range_max, not by the temperature axis.
                                                             If (test = "満水") Then
-                                                                If (ave) > xlAxisY.MinimumScale / 2 Then
+                                                                If (ave) > range_min / 2 Then
                                                                     shp = xlChart.Shapes.AddTextbox(1, 500, 310, 10, 10)
                                                                 Else
                                                                     shp = xlChart.Shapes.AddTextbox(1, 500, 40, 10, 10)
                                                                 End If
                                                             Else
-                                                                If (ave > xlAxisY.MaximumScale / 2) Then
+                                                                If (ave > range_max / 2) Then
                                                                     shp = xlChart.Shapes.AddTextbox(1, 500, 310, 10, 10)
                                                                 Else
                                                                     shp = xlChart.Shapes.AddTextbox(1, 500, 40, 10, 10)
@@ -1293,8 +1303,8 @@ Public Class excel
                                         ElseIf (test = "満水") Then
                                             xlSheet.Range("B2:B" + (num + 2).ToString).NumberFormat = "0.0"
                                         End If
-                                        ' Holds num + 1 rows by 2 columns: the start row plus num
-                                        ' samples, matching A2:B(num + 2).
+                                        ' Holds num + 1 rows by 2 columns: the start row, num - 1
+                                        ' samples and the final value, matching A2:B(num + 2).
                                         Dim result(num, 1) As String
                                         result(0, 0) = "0:0:0"
 
@@ -1307,7 +1317,7 @@ Public Class excel
                                             result(0, 1) = "0.0"
                                         End If
 
-                                        For i As Integer = 1 To num
+                                        For i As Integer = 1 To num - 1
                                             Dim time_tmp As Decimal = unit_time * i
                                             result(i, 0) = Int(time_tmp / 3600).ToString + ":"c + Int((Int(time_tmp) Mod 3600) / 60).ToString + ":"c + (time_tmp Mod 60).ToString
                                             If (test = "水圧" OrElse test = "圧力" OrElse test = "空圧") Then
@@ -1332,8 +1342,8 @@ Public Class excel
                                                 End If
                                             End If
                                         Next
-                                        ' The last row is rewritten with the end time and the
-                                        ' final value, and that value is added to the sum.
+                                        ' The last row holds the end time and the final value,
+                                        ' and that value is added to the sum.
                                         result(num, 0) = Int(unit_time * num / 3600).ToString + ":"c + Int((Int(unit_time * num) Mod 3600) / 60).ToString + ":"c + ((unit_time * num) Mod 60).ToString
                                         If (test = "水圧" OrElse test = "圧力" OrElse test = "空圧") Then
                                             result(num, 1) = dsrow.終圧
@@ -1475,8 +1485,8 @@ Public Class excel
                                         End Try
                                     End If
                                 End If
-                                ' Excel is shown only once the sheet and chart are complete. The
-                                ' new workbook is left unsaved for the user.
+                                ' Excel is shown once the sheet and chart are complete, or on a
+                                ' failure. The new workbook is left unsaved for the user.
                                 xlApp.Visible = True
                             Finally
                                 Marshal.ReleaseComObject(xlRange)
@@ -1491,6 +1501,10 @@ Public Class excel
                     Marshal.ReleaseComObject(xlBooks)
                 End Try
             End If
+        Catch
+            ' A failure shows Excel as the end of the job does, so no hidden instance is left.
+            xlApp.Visible = True
+            Throw
         Finally
             Marshal.ReleaseComObject(xlApp)
         End Try

@@ -110,26 +110,28 @@ Public Class ExcelTests
     End Sub
 
     ''' <summary>
-    ''' A later version with temperature: column C on the secondary axis.
+    ''' A later version with temperature: column C on the secondary axis; the box is placed by the
+    ''' value axis, not by the temperature axis.
     ''' </summary>
     <Fact>
     Public Sub KaisekiWithTemperature()
         Dim shown As String = KaisekiShown(New TestRow, 1D, 0D)
         For Each line As String In {"A3 = 0.000694444444444444", "B2 = 0.75", "B12 = 0.746", "C12 = 13.1", "E4 = 圧力", "A2:A12 NumberFormatLocal = [m]""分""", "B2:B12 NumberFormat = 0.000",
-                                    "Series 2 AxisGroup = xlSecondary", "Axis (2, 2) MinimumScale = -10", "Textbox 1 Position = 1, 500, 40, 10, 10", "最大： 0.75 MPa\r\n最小： 0.746 MPa\r\n平均： 0.748 MPa"}
+                                    "Series 2 AxisGroup = xlSecondary", "Axis (2, 2) MinimumScale = -10", "Textbox 1 Position = 1, 500, 310, 10, 10", "最大： 0.75 MPa\r\n最小： 0.746 MPa\r\n平均： 0.748 MPa"}
             Assert.Contains(line, shown)
         Next
     End Sub
 
     ''' <summary>
-    ''' A later version without temperature, water-fill: the last row shows 水位変化.
+    ''' A later version without temperature, water-fill: the last row shows 水位変化 in place of the
+    ''' last sample, which the average leaves out.
     ''' </summary>
     <Fact>
     Public Sub KaisekiWaterFillWithoutTemperature()
         Dim row As New TestRow With {.試験種別 = "満水", .温度表示 = False, .測定周期 = "10s", .総データ数 = 4, .データ = {-1.5D, -2.0D, -0.5D, -1D}, .水位変化 = -1.2D}
         Dim shown As String = KaisekiShown(row, 10D, -10D)
         For Each line As String In {"A3 = 0.000115740740740741", "B2 = 0", "B5 = -0.5", "B6 = -1.2", "B1 = 水位(mm)", "A2:A6 NumberFormatLocal = [m]""分""ss""秒""", "B2:B6 NumberFormat = 0.0",
-                                    "Axis (2, 1) CrossesAt = -10", "Textbox 1 Position = 1, 500, 310, 10, 10", "最大： -0.5 mm\r\n最小： -2.0 mm\r\n平均： -1.2 mm"}
+                                    "Axis (2, 1) CrossesAt = -10", "Textbox 1 Position = 1, 500, 310, 10, 10", "最大： -0.5 mm\r\n最小： -2.0 mm\r\n平均： -1.0 mm"}
             Assert.Contains(line, shown)
         Next
         Assert.DoesNotContain("C2 =", shown)
