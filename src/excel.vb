@@ -777,14 +777,12 @@ Public Class excel
                                     ' A2:B(jisi_true + 2). Rows 0 to jisi_true - 1 are samples,
                                     ' and the last row holds the final value.
                                     Dim result(jisi_true, 1) As String
-                                    ' The loop variable is Decimal, so each index is converted
-                                    ' with Convert.ToInt32.
                                     For i As Decimal = 0 To jisi_true - 1
                                         Dim time_tmp As Decimal = unit_time * i
-                                        result(System.Convert.ToInt32(i), 0) = Int(time_tmp / 3600).ToString + ":"c + Int((Int(time_tmp) Mod 3600) / 60).ToString + ":"c + (time_tmp Mod 60).ToString
+                                        result(i, 0) = Int(time_tmp / 3600).ToString + ":"c + Int((Int(time_tmp) Mod 3600) / 60).ToString + ":"c + (time_tmp Mod 60).ToString
                                         If (test = "水圧" OrElse test = "圧力" OrElse test = "空圧") Then
-                                            Dim data_tmp = data(System.Convert.ToInt32(i))
-                                            result(System.Convert.ToInt32(i), 1) = data_tmp
+                                            Dim data_tmp = data(i)
+                                            result(i, 1) = data_tmp
                                             sum += data_tmp
                                             If (data_tmp > max) Then
                                                 max = data_tmp
@@ -793,8 +791,8 @@ Public Class excel
                                                 min = data_tmp
                                             End If
                                         ElseIf (test = "満水") Then
-                                            Dim data_tmp = data(System.Convert.ToInt32(i))
-                                            result(System.Convert.ToInt32(i), 1) = data_tmp
+                                            Dim data_tmp = data(i)
+                                            result(i, 1) = data_tmp
                                             sum += data_tmp
                                             If (data_tmp > max) Then
                                                 max = data_tmp
@@ -806,12 +804,12 @@ Public Class excel
                                     Next
                                     ' The last row is the end point. It shows 終圧 or 水位変化 instead
                                     ' of a sample, and that value counts in the sum.
-                                    result(System.Convert.ToInt32(jisi_true), 0) = Int(unit_time * jisi_true / 3600).ToString + ":"c + Int((Int(unit_time * jisi_true) Mod 3600) / 60).ToString + ":"c + ((unit_time * jisi_true) Mod 60).ToString
+                                    result(jisi_true, 0) = Int(unit_time * jisi_true / 3600).ToString + ":"c + Int((Int(unit_time * jisi_true) Mod 3600) / 60).ToString + ":"c + ((unit_time * jisi_true) Mod 60).ToString
                                     If (test = "水圧" OrElse test = "圧力" OrElse test = "空圧") Then
-                                        result(System.Convert.ToInt32(jisi_true), 1) = dsrow.終圧
+                                        result(jisi_true, 1) = dsrow.終圧
                                         sum += dsrow.終圧
                                     ElseIf (test = "満水") Then
-                                        result(System.Convert.ToInt32(jisi_true), 1) = dsrow.水位変化
+                                        result(jisi_true, 1) = dsrow.水位変化
                                         sum += dsrow.水位変化
                                     End If
                                     xlSheet.Range("A2:B" + (1 + 1 + jisi_true).ToString).Value = result
