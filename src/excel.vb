@@ -840,8 +840,7 @@ Public Class excel
                                         ' 詳細グラフ below.
                                         Dim xlChart As Object = xlCharts.Add()
                                         Try
-                                            ' Type 4 is a line chart.
-                                            xlChart.ChartType = 4
+                                            xlChart.ChartType = Microsoft.Office.Interop.Excel.XlChartType.xlLine
                                             ' PlotBy 2 plots by columns, so column B becomes
                                             ' series 1.
                                             xlChart.SetSourceData(xlSheet.Range("B2", "B" + (jisi_true + 2).ToString), PlotBy:=2)
@@ -1371,13 +1370,13 @@ Public Class excel
                                             Try
                                                 ' A single pressure or water-level line on the
                                                 ' primary axis.
-                                                xlChart.ChartType = 4
+                                                xlChart.ChartType = Microsoft.Office.Interop.Excel.XlChartType.xlLine
                                                 xlChart.SetSourceData(xlSheet.Range("B2", "B" + (num + 2).ToString), PlotBy:=2)
                                                 Dim xlSeries As Object = xlChart.SeriesCollection(1)
                                                 Try
                                                     xlSeries.XValues = "=詳細データ!R2C1:R" + (num + 3).ToString + "C1"
-                                                    xlSeries.ChartType = 4
-                                                    xlSeries.AxisGroup = 1
+                                                    xlSeries.ChartType = Microsoft.Office.Interop.Excel.XlChartType.xlLine
+                                                    xlSeries.AxisGroup = Microsoft.Office.Interop.Excel.XlAxisGroup.xlPrimary
                                                     xlSeries.Format.Line.ForeColor.RGB = RGB(255, 0, 0)
 
                                                     Dim xlAxisX As Object = xlChart.Axes(1, 1)
